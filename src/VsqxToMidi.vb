@@ -51,8 +51,8 @@ Public Class VsqxToMidi
         PathMidi = ""
         If pPathMidi = "" Then
             PathMidi = pPathVsqx
-            ' Case-sensitive and applied to every match: "C:\a.vsqx" becomes "C:\a~.mid".
-            PathMidi = PathMidi.Replace(".vsqx", "~.mid")
+            ' Case-insensitive and applied to every match: "C:\a.VSQX" becomes "C:\a~.mid".
+            PathMidi = Replace(PathMidi, ".vsqx", "~.mid", Compare:=CompareMethod.Text)
         Else
             PathMidi = pPathMidi
         End If

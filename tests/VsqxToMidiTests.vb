@@ -59,5 +59,11 @@ Public Class VsqxToMidiTests
         Call New VsqxToMidi().Save(PathVsqx)
 
         Assert.True(IO.File.Exists(IO.Path.Combine(IO.Path.GetDirectoryName(PathVsqx), "x~.mid")))
+
+        ' An upper-case extension must not make the output path the input path.
+        PathVsqx = WriteVsqx("Y.VSQX")
+        Call New VsqxToMidi().Save(PathVsqx)
+        Assert.StartsWith("<vsq3>", IO.File.ReadAllText(PathVsqx))
+        Assert.True(IO.File.Exists(IO.Path.Combine(IO.Path.GetDirectoryName(PathVsqx), "Y~.mid")))
     End Sub
 End Class
