@@ -103,7 +103,7 @@ Public Class VsqxToMidi
                 pPartCursor = GetXmlElementArray(pXmlElement, "musicalPart").GetEnumerator
                 ' One structure serves every entry of the track, so fields an entry kind does not
                 ' set keep the previous entry's values.
-                Dim pPArt As New musicalPart
+                Dim pPart As New musicalPart
                 _PartList = New HisK2Lib.Dao.ListCus(Of musicalPart)
 
                 Do While pPartCursor.MoveNext
@@ -115,58 +115,58 @@ Public Class VsqxToMidi
                     pPartCtrlCursor = pXmlElement_mPart.GetElementsByTagName("mCtrl").GetEnumerator
                     Do While pPartCtrlCursor.MoveNext
                         pXmlElement_mCtrl = pPartCtrlCursor.Current
-                        pPArt.posTick = pXmlElement_mCtrl("posTick").InnerText
-                        pPArt.Control = pXmlElement_mCtrl("attr").GetAttribute("id")
-                        pPArt.AttrVal = pXmlElement_mCtrl("attr").InnerText
-                        pPArt.PartPosTick = PartPosTick
-                        pPArt.KeyTick = pPArt.PartPosTick + pPArt.posTick
+                        pPart.posTick = pXmlElement_mCtrl("posTick").InnerText
+                        pPart.Control = pXmlElement_mCtrl("attr").GetAttribute("id")
+                        pPart.AttrVal = pXmlElement_mCtrl("attr").InnerText
+                        pPart.PartPosTick = PartPosTick
+                        pPart.KeyTick = pPart.PartPosTick + pPart.posTick
                         ' KeyTick 2400 with DYN (11) gives 2400011; the last three digits order
                         ' events on one tick, lowest eCC first.
-                        pPArt.SortKey = (pPArt.KeyTick * 1000) + objEnum.GetEnumValue(Of eCC)(pPArt.Control)
-                        _PartList.Add(pPArt)
+                        pPart.SortKey = (pPart.KeyTick * 1000) + objEnum.GetEnumValue(Of eCC)(pPart.Control)
+                        _PartList.Add(pPart)
                     Loop
 
                     pPartCtrlCursor = pXmlElement_mPart.GetElementsByTagName("sCtrl").GetEnumerator
                     Do While pPartCtrlCursor.MoveNext
                         pXmlElement_mCtrl = pPartCtrlCursor.Current
-                        pPArt.posTick = pXmlElement_mCtrl("posTick").InnerText
-                        pPArt.Control = pXmlElement_mCtrl("attr").GetAttribute("id")
-                        pPArt.AttrVal = pXmlElement_mCtrl("attr").InnerText
-                        pPArt.PartPosTick = PartPosTick
-                        pPArt.KeyTick = pPArt.PartPosTick + pPArt.posTick
-                        pPArt.SortKey = (pPArt.KeyTick * 1000) + objEnum.GetEnumValue(Of eCC)(pPArt.Control)
-                        _PartList.Add(pPArt)
+                        pPart.posTick = pXmlElement_mCtrl("posTick").InnerText
+                        pPart.Control = pXmlElement_mCtrl("attr").GetAttribute("id")
+                        pPart.AttrVal = pXmlElement_mCtrl("attr").InnerText
+                        pPart.PartPosTick = PartPosTick
+                        pPart.KeyTick = pPart.PartPosTick + pPart.posTick
+                        pPart.SortKey = (pPart.KeyTick * 1000) + objEnum.GetEnumValue(Of eCC)(pPart.Control)
+                        _PartList.Add(pPart)
                     Loop
 
                     pNoteCursor = pXmlElement_mPart.GetElementsByTagName("note").GetEnumerator
                     Do While pNoteCursor.MoveNext
                         pXmlElement_Note = pNoteCursor.Current
-                        pPArt.Control = eCC.NOTEON.ToString
-                        pPArt.posTick = pXmlElement_Note("posTick").InnerText
-                        pPArt.durTick = pXmlElement_Note("durTick").InnerText
-                        pPArt.noteNum = Val(pXmlElement_Note("noteNum").InnerText)
-                        pPArt.velocity = 110
-                        pPArt.lyric = pXmlElement_Note("lyric").InnerText
+                        pPart.Control = eCC.NOTEON.ToString
+                        pPart.posTick = pXmlElement_Note("posTick").InnerText
+                        pPart.durTick = pXmlElement_Note("durTick").InnerText
+                        pPart.noteNum = Val(pXmlElement_Note("noteNum").InnerText)
+                        pPart.velocity = 110
+                        pPart.lyric = pXmlElement_Note("lyric").InnerText
 
-                        pPArt.PartPosTick = PartPosTick
-                        pPArt.KeyTick = pPArt.PartPosTick + pPArt.posTick
-                        pPArt.SortKey = (pPArt.KeyTick * 1000) + objEnum.GetEnumValue(Of eCC)(pPArt.Control)
-                        _PartList.Add(pPArt)
+                        pPart.PartPosTick = PartPosTick
+                        pPart.KeyTick = pPart.PartPosTick + pPart.posTick
+                        pPart.SortKey = (pPart.KeyTick * 1000) + objEnum.GetEnumValue(Of eCC)(pPart.Control)
+                        _PartList.Add(pPart)
 
 
-                        pPArt.Control = eCC.NOTEOFF.ToString
-                        pPArt.posTick = Val(pPArt.posTick) + Val(pPArt.durTick)
-                        pPArt.durTick = pXmlElement_Note("durTick").InnerText
-                        pPArt.noteNum = Val(pXmlElement_Note("noteNum").InnerText)
-                        pPArt.velocity = 0
-                        pPArt.lyric = pXmlElement_Note("lyric").InnerText
+                        pPart.Control = eCC.NOTEOFF.ToString
+                        pPart.posTick = Val(pPart.posTick) + Val(pPart.durTick)
+                        pPart.durTick = pXmlElement_Note("durTick").InnerText
+                        pPart.noteNum = Val(pXmlElement_Note("noteNum").InnerText)
+                        pPart.velocity = 0
+                        pPart.lyric = pXmlElement_Note("lyric").InnerText
 
-                        pPArt.PartPosTick = PartPosTick
+                        pPart.PartPosTick = PartPosTick
                         ' The off event is durTick after the on: part 1920, posTick 480, durTick
                         ' 240 gives KeyTick 2640 and SortKey 2640000, ahead of a NOTEON there.
-                        pPArt.KeyTick = pPArt.KeyTick + pPArt.durTick
-                        pPArt.SortKey = (pPArt.KeyTick * 1000) + objEnum.GetEnumValue(Of eCC)(pPArt.Control)
-                        _PartList.Add(pPArt)
+                        pPart.KeyTick = pPart.KeyTick + pPart.durTick
+                        pPart.SortKey = (pPart.KeyTick * 1000) + objEnum.GetEnumValue(Of eCC)(pPart.Control)
+                        _PartList.Add(pPart)
 
                     Loop
                 Loop
